@@ -2,7 +2,7 @@ Public Class Form1
     Dim local As Boolean = False
     Dim exepath = Application.CommonAppDataPath & "\..\..\PCMonitor"
 
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub Form1_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
         Try
 
             local = Environment.GetCommandLineArgs().Contains("/local")
