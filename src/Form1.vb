@@ -61,7 +61,7 @@ Public Class Form1
         Try
             Dim p As New Process()
             p.StartInfo.FileName = "C:\Windows\Microsoft.NET\Framework\v4.0.30319\InstallUtil.exe"
-            p.StartInfo.Arguments = IIf(uninstall, "/u ", "") & exepath & "\PCMonitorService.exe"
+            p.StartInfo.Arguments = IIf(uninstall, "/u ", "") & """" & exepath & "\PCMonitorService.exe"""
             p.StartInfo.CreateNoWindow = True
             p.StartInfo.UseShellExecute = False
             p.StartInfo.RedirectStandardOutput = True

@@ -1,0 +1,58 @@
+Imports System.IO
+Imports Xunit
+
+' Runs a copy of the built updater as a user does: mono under Xvfb, MONO_IOMAP=all, the stand-ins of stubs/ on PATH.
+' Every run shares the PCMonitor folder, so they all stay in this class and go one at a time.
+Public Class UpdaterRunTests
+    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+    Private ReadOnly services As String = Path.Combine(dir, "services")
+
+    Public Sub New()
+        Directory.CreateDirectory(dir)
+        Dim built = GetType(Form1).Assembly.Location
+        File.Copy(built, Path.Combine(dir, "PCMonitorUpdater.exe"))
+        File.Copy(built & ".config", Path.Combine(dir, "PCMonitorUpdater.exe.config"))
+    End Sub
+
+    Private Function RunUpdater(args As String) As String
+        Dim stubs = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs"))
+        Dim p As New Process()
+        p.StartInfo.FileName = "xvfb-run"
+        p.StartInfo.Arguments = "-a mono " & Path.Combine(dir, "PCMonitorUpdater.exe") & " " & args
+        p.StartInfo.UseShellExecute = False
+        p.StartInfo.RedirectStandardOutput = True
+        p.StartInfo.EnvironmentVariables("PATH") = stubs & ":" & Environment.GetEnvironmentVariable("PATH")
+        p.StartInfo.EnvironmentVariables("MONO_IOMAP") = "all"
+        p.StartInfo.EnvironmentVariables("SERVICE_STUB_STATE") = services
+        p.Start()
+        Dim output = p.StandardOutput.ReadToEnd()
+        p.WaitForExit()
+        Assert.Equal(0, p.ExitCode)
+        Return output
+    End Function
+
+    ' The PCMonitor folder holds exactly the new PCMonitorService.exe, installed from there and running.
+    Private Sub AssertUpdatedTo(bytes As Byte())
+        Dim service = File.ReadAllLines(Path.Combine(services, "PCMonitorService"))
+        Assert.Equal("running", service(1))
+        Assert.Equal({service(0)}, Directory.GetFiles(Path.GetDirectoryName(service(0))))
+        Assert.Equal(bytes, File.ReadAllBytes(service(0)))
+    End Sub
+
+    <Fact>
+    Public Sub LocalUpdateInstallsAndStartsTheCopyBesideTheUpdater()
+        Dim bytes = Guid.NewGuid().ToByteArray()
+        File.WriteAllBytes(Path.Combine(dir, "PCMonitorService.exe"), bytes)
+        RunUpdater("/local")
+        AssertUpdatedTo(bytes)
+    End Sub
+
+    <Fact>
+    Public Sub LocalUpdateWithoutACopyLogsTheFailuresAndCloses()
+        Dim output = RunUpdater("/local")
+        Assert.Contains("FileNotFoundException", output)
+        Assert.Contains("Install failed", output)
+        Assert.Contains("is not installed", output)
+        Assert.False(File.Exists(Path.Combine(services, "PCMonitorService")))
+    End Sub
+End Class
