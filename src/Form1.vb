@@ -45,7 +45,7 @@ Public Class Form1
                 IO.File.Copy(IO.Path.GetDirectoryName(Application.ExecutablePath) & "\PCMonitorService.exe", destpath)
             Else
                 Dim wc As New WebClientCustom(5000)
-                wc.DownloadFile("https://updates.example/PCMonitorService.exe", destpath)
+                wc.DownloadFile(My.Settings.UpdateUrl, destpath)
             End If
 
             Return True

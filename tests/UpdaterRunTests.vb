@@ -48,6 +48,24 @@ Public Class UpdaterRunTests
     End Sub
 
     <Fact>
+    Public Sub UpdateDownloadsFromTheUpdateUrl()
+        Dim bytes = Guid.NewGuid().ToByteArray()
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim url = "http://127.0.0.1:" & CType(probe.LocalEndpoint, Net.IPEndPoint).Port & "/"
+        probe.Stop()
+        Dim server As New Net.HttpListener()
+        server.Prefixes.Add(url)
+        server.Start()
+        server.GetContextAsync().ContinueWith(Sub(t) t.Result.Response.Close(bytes, False))
+        Dim config = Path.Combine(dir, "PCMonitorUpdater.exe.config")
+        File.WriteAllText(config, File.ReadAllText(config).Replace("https://updates.example/PCMonitorService.exe", url & "PCMonitorService.exe"))
+        RunUpdater("")
+        server.Stop()
+        AssertUpdatedTo(bytes)
+    End Sub
+
+    <Fact>
     Public Sub LocalUpdateWithoutACopyLogsTheFailuresAndCloses()
         Dim output = RunUpdater("/local")
         Assert.Contains("FileNotFoundException", output)
