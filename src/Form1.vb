@@ -37,16 +37,18 @@ Public Class Form1
 
 
             Dim destpath = exepath & "\PCMonitorService.exe"
+            Dim newpath = destpath & ".new" 'the old one stays until the new one is here
+            If local Then  'local is for testing
+                IO.File.Copy(IO.Path.GetDirectoryName(Application.ExecutablePath) & "\PCMonitorService.exe", newpath, True)
+            Else
+                Dim wc As New WebClientCustom(5000)
+                wc.DownloadFile(My.Settings.UpdateUrl, newpath)
+            End If
             If IO.File.Exists(destpath) Then
                 IO.File.Delete(destpath)
                 Threading.Thread.Sleep(500)
             End If
-            If local Then  'local is for testing
-                IO.File.Copy(IO.Path.GetDirectoryName(Application.ExecutablePath) & "\PCMonitorService.exe", destpath)
-            Else
-                Dim wc As New WebClientCustom(5000)
-                wc.DownloadFile(My.Settings.UpdateUrl, destpath)
-            End If
+            IO.File.Move(newpath, destpath)
 
             Return True
         Catch ex As Exception
@@ -66,8 +68,8 @@ Public Class Form1
             p.StartInfo.UseShellExecute = False
             p.StartInfo.RedirectStandardOutput = True
             p.Start()
-            p.WaitForExit()
             log(p.StandardOutput.ReadToEnd())
+            p.WaitForExit()
         Catch ex As Exception
             log(ex.ToString)
         End Try
@@ -81,8 +83,8 @@ Public Class Form1
             p.StartInfo.UseShellExecute = False
             p.StartInfo.RedirectStandardOutput = True
             p.Start()
-            p.WaitForExit()
             log(p.StandardOutput.ReadToEnd())
+            p.WaitForExit()
         Catch ex As Exception
             log(ex.ToString)
         End Try

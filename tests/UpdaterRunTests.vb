@@ -6,6 +6,8 @@ Imports Xunit
 Public Class UpdaterRunTests
     Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     Private ReadOnly services As String = Path.Combine(dir, "services")
+    Private ReadOnly stubs As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs"))
+    Private Const installUtil As String = "C:/Windows/Microsoft.NET/Framework/v4.0.30319/InstallUtil.exe"
 
     Public Sub New()
         Directory.CreateDirectory(dir)
@@ -15,20 +17,19 @@ Public Class UpdaterRunTests
     End Sub
 
     Private Function RunUpdater(args As String) As String
-        Dim stubs = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs"))
         Dim p As New Process()
         p.StartInfo.FileName = "xvfb-run"
         p.StartInfo.Arguments = "-a mono " & Path.Combine(dir, "PCMonitorUpdater.exe") & " " & args
         p.StartInfo.UseShellExecute = False
         p.StartInfo.RedirectStandardOutput = True
-        p.StartInfo.EnvironmentVariables("PATH") = stubs & ":" & Environment.GetEnvironmentVariable("PATH")
+        p.StartInfo.EnvironmentVariables("PATH") = dir & ":" & stubs & ":" & Environment.GetEnvironmentVariable("PATH")
         p.StartInfo.EnvironmentVariables("MONO_IOMAP") = "all"
         p.StartInfo.EnvironmentVariables("SERVICE_STUB_STATE") = services
         p.Start()
-        Dim output = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
+        Dim output = p.StandardOutput.ReadToEndAsync()
+        Assert.True(p.WaitForExit(60000), "the updater hangs")
         Assert.Equal(0, p.ExitCode)
-        Return output
+        Return output.Result
     End Function
 
     ' The PCMonitor folder holds exactly the new PCMonitorService.exe, installed from there and running.
@@ -41,6 +42,12 @@ Public Class UpdaterRunTests
 
     <Fact>
     Public Sub LocalUpdateInstallsAndStartsTheCopyBesideTheUpdater()
+        ' An installer that writes more than a pipe holds before it does the stand-in's work.
+        Dim tool = Path.Combine(dir, installUtil)
+        Directory.CreateDirectory(Path.GetDirectoryName(tool))
+        File.WriteAllText(tool, "#!/bin/sh" & vbLf & "seq 20000" & vbLf & "exec '" & Path.Combine(stubs, installUtil) & "' ""$@""" & vbLf)
+        File.Copy(tool, Path.Combine(dir, installUtil.Replace("/", "\")))
+        Process.Start("chmod", "-R +x " & dir).WaitForExit()
         Dim bytes = Guid.NewGuid().ToByteArray()
         File.WriteAllBytes(Path.Combine(dir, "PCMonitorService.exe"), bytes)
         RunUpdater("/local")
@@ -67,6 +74,14 @@ Public Class UpdaterRunTests
 
     <Fact>
     Public Sub LocalUpdateWithoutACopyLogsTheFailuresAndCloses()
+        Dim bytes = Guid.NewGuid().ToByteArray()
+        Dim copy = Path.Combine(dir, "PCMonitorService.exe")
+        File.WriteAllBytes(copy, bytes)
+        RunUpdater("/local")
+        File.Delete(copy)
+        Assert.Contains("FileNotFoundException", RunUpdater("/local"))
+        AssertUpdatedTo(bytes) 'the old service is installed again and runs
+        Directory.Delete(Path.GetDirectoryName(File.ReadAllLines(Path.Combine(services, "PCMonitorService"))(0)), True)
         Dim output = RunUpdater("/local")
         Assert.Contains("FileNotFoundException", output)
         Assert.Contains("Install failed", output)
